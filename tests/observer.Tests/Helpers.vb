@@ -13,7 +13,7 @@ Friend Module Helpers
     ''' <summary>
     ''' A new data folder holding the built iobserver.db; datapath points at it.
     ''' </summary>
-    Function newdatafolder() As String
+    Sub newdatafolder()
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(folder)
         File.Copy(Path.Combine(Path.GetDirectoryName(exepath), "iobserver.db"), folder & "iobserver.db")
@@ -21,8 +21,7 @@ Friend Module Helpers
         mastercloseflag = False
         atssystem = New cSystem
         atslocal = New cLocal
-        Return folder
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Opens a database file of the folder on its own connection.
