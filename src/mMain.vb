@@ -445,6 +445,8 @@ startup:
 
         End If
 
+        updatemutex.Close()
+
 skip:
         Interlocked.Decrement(handling)
     End Sub
@@ -1252,7 +1254,8 @@ skip:
 
         sourcestring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + databasepath + ";Jet OLEDB:Database Password=" + password + ";"
         ' Engine Type=5 writes the Jet 4.x file format. Return codes: 0 done, -1 leftover target
-        ' not deletable, -2 compaction failed with the source untouched, -3 swap failed.
+        ' not deletable, -2 compaction failed with the source untouched, -3 swap failed with the
+        ' source kept.
         targetstring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + targetpath + ";Jet OLEDB:Engine Type=5;Jet OLEDB:Database Password=" + password + ";"
 
         Try
@@ -1265,10 +1268,9 @@ skip:
         GC.KeepAlive(engine)
 
         Try
-            ' Between the delete and the move the original is gone. On -3 the data may exist only
-            ' in the _compacted file.
-            File.Delete(databasepath)
-            File.Move(targetpath, databasepath)
+            ' Replace swaps the files in one step, so on -3 the original is still in place and the
+            ' caller goes on with it uncompacted.
+            File.Replace(targetpath, databasepath, Nothing)
         Catch ex As Exception
             Return -3
         End Try
