@@ -431,17 +431,17 @@ startup:
         ElseIf observerhandle <> IntPtr.Zero Then
 
             ' updater is closed, emulate well behaved window
-            PostMessageA(observerhandle, &H8001UI, IntPtr.Zero, IntPtr.Zero)
+            PostMessageA(observerhandle, WM_MASTERCLOSE, IntPtr.Zero, IntPtr.Zero)
 
         ElseIf monitorshandle <> IntPtr.Zero Then
 
             ' updater is closed, emulate well behaved window
-            PostMessageA(monitorshandle, &H8001UI, IntPtr.Zero, IntPtr.Zero)
+            PostMessageA(monitorshandle, WM_MASTERCLOSE, IntPtr.Zero, IntPtr.Zero)
 
         ElseIf languagehandle <> IntPtr.Zero Then
 
             ' updater is closed, emulate well behaved window
-            PostMessageA(languagehandle, &H8001UI, IntPtr.Zero, IntPtr.Zero)
+            PostMessageA(languagehandle, WM_MASTERCLOSE, IntPtr.Zero, IntPtr.Zero)
 
         End If
 
