@@ -1337,7 +1337,6 @@ skip:
 
         Dim text As String
         Dim isdatareader As OleDbDataReader
-        Dim inserted As Boolean
 
         'acquire table list
         Dim schemata As DataTable = datasource.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
@@ -1455,7 +1454,7 @@ skip:
                 'insert decoded data
                 text = "INSERT INTO " + tablelist(i) + "(" + columnliststring + ") VALUES(" + String.Join(",", columnlist) + ")"
 
-                inserted = datadestination.RunOnce(text)
+                datadestination.RunOnce(text)
 
             Loop
 
@@ -1914,7 +1913,7 @@ skip:
         ' Each call opens a new connection. The one opened in Main stays open until detachdbdata
         ' runs on exit.
         observerdata = New cASQLData
-        Dim result As Boolean = observerdata.Open(datapath & "observer.db")
+        observerdata.Open(datapath & "observer.db")
     End Sub
 
     Private Sub detachdbdata()
