@@ -467,26 +467,26 @@ skip:
 
         End If
 
-        Dim data2 As cASQLData
+        Dim sqlitedata As cASQLData
         Dim compact As Boolean
 
         '----OBSERVER CONNECTION STRING----
-        Dim text2 As String = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & datapath & "observer.mdb;Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;"
+        Dim observerstring As String = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & datapath & "observer.mdb;Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;"
 
         '----OBSERVER OLE DB CONNECTION-------
         Dim myConnection2 As New OleDbConnection
-        myConnection2.ConnectionString = text2
+        myConnection2.ConnectionString = observerstring
         myConnection2.Open()
 
         '----OBSERVER OLE DB COMMAND-------
         Dim myCommand2 As OleDbCommand = myConnection2.CreateCommand
 
         '----IOBSERVER CONNECTION STRING----
-        Dim text3 As String = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & datapath & "iobserver.mdb;Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;"
+        Dim iobserverstring As String = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & datapath & "iobserver.mdb;Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;"
 
         '----IOBSERVER OLE DB CONNECTION-------
         Dim myConnection3 As New OleDbConnection
-        myConnection3.ConnectionString = text3
+        myConnection3.ConnectionString = iobserverstring
         myConnection3.Open()
 
         '----IOBSERVER OLE DB COMMAND-------
@@ -1155,12 +1155,12 @@ skip:
         If verifier.CompareTo(final) = 0 Then
 
             'delete sqlite data in case they exist
-            Dim spOld As String = datapath & "observer.db"
+            Dim sqlitepath As String = datapath & "observer.db"
             ' An existing observer.db is removed so createtables starts on an empty file. If it
             ' cannot be deleted, the mdb is left as it is and False is returned.
-            If File.Exists(spOld) Then
+            If File.Exists(sqlitepath) Then
                 Try
-                    File.Delete(spOld)
+                    File.Delete(sqlitepath)
                 Catch ex As Exception
                     Return False
                 End Try
@@ -1168,16 +1168,16 @@ skip:
             End If
 
             myConnection2 = New OleDbConnection
-            myConnection2.ConnectionString = text2
+            myConnection2.ConnectionString = observerstring
             myConnection2.Open()
 
-            data2 = New cASQLData
-            data2.Open(spOld)
+            sqlitedata = New cASQLData
+            sqlitedata.Open(sqlitepath)
 
-            createtables(data2)
-            copytables(myConnection2, data2)
+            createtables(sqlitedata)
+            copytables(myConnection2, sqlitedata)
 
-            data2.Close()
+            sqlitedata.Close()
             myConnection2.Close()
 
             Try
