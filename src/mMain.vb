@@ -1201,8 +1201,8 @@ skip:
     ''' destination command keeps the Transaction already set, so the inserts join the current step.
     ''' If the source has no such table, nothing is copied.
     ''' </summary>
-    Private Sub copytabledata(ByVal newdatacommand As OleDbCommand, ByVal isdatacommand As OleDbCommand, ByVal table As String, ByVal columns As String, ByVal ParamArray quotes As Boolean())
-        Dim datacolumns As DataTable = newdatacommand.Connection.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, table})
+    Private Sub copytabledata(ByVal idatacommand As OleDbCommand, ByVal datacommand As OleDbCommand, ByVal table As String, ByVal columns As String, ByVal ParamArray quotes As Boolean())
+        Dim datacolumns As DataTable = idatacommand.Connection.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, table})
 
         If datacolumns.Rows.Count = 0 Then
             Exit Sub
@@ -1212,8 +1212,8 @@ skip:
         Dim i As Integer
 
 
-        newdatacommand.CommandText = "SELECT * FROM " + table
-        Dim reader As OleDbDataReader = newdatacommand.ExecuteReader
+        idatacommand.CommandText = "SELECT * FROM " + table
+        Dim reader As OleDbDataReader = idatacommand.ExecuteReader
         Do While reader.Read
             For i = 0 To UBound(data)
 
@@ -1227,8 +1227,8 @@ skip:
                 End If
 
             Next
-            isdatacommand.CommandText = "INSERT INTO " + table + "(" + columns + ") VALUES(" + String.Join(",", data) + ")"
-            isdatacommand.ExecuteNonQuery()
+            datacommand.CommandText = "INSERT INTO " + table + "(" + columns + ") VALUES(" + String.Join(",", data) + ")"
+            datacommand.ExecuteNonQuery()
         Loop
         reader.Close()
 
@@ -1332,10 +1332,10 @@ skip:
         Dim isdatacommand As OleDbCommand
 
         Dim [boolean] As Boolean
-        Dim data As Date
+        Dim [date] As Date
         Dim [integer] As Integer
 
-        Dim text As String
+        Dim sql As String
         Dim isdatareader As OleDbDataReader
 
         'acquire table list
@@ -1438,8 +1438,8 @@ skip:
                         End If
                         columnlist(j) = "'" + columnlist(j).Replace("'", "''") + "'"
                     ElseIf columntype = OleDbType.Date Then
-                        data = isdatareader(j)
-                        columnlist(j) = cConvert.ToString(ASQLSaveDate(data))
+                        [date] = isdatareader(j)
+                        columnlist(j) = cConvert.ToString(ASQLSaveDate([date]))
                     ElseIf columntype = OleDbType.Integer OrElse columntype = OleDbType.SmallInt Then
                         [integer] = isdatareader(j)
                         columnlist(j) = cConvert.ToString([integer])
@@ -1452,9 +1452,9 @@ skip:
                 Next
 
                 'insert decoded data
-                text = "INSERT INTO " + tablelist(i) + "(" + columnliststring + ") VALUES(" + String.Join(",", columnlist) + ")"
+                sql = "INSERT INTO " + tablelist(i) + "(" + columnliststring + ") VALUES(" + String.Join(",", columnlist) + ")"
 
-                datadestination.RunOnce(text)
+                datadestination.RunOnce(sql)
 
             Loop
 
